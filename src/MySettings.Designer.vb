@@ -120,3 +120,15 @@ Namespace My
         End Property
     End Class
 End Namespace
+
+Namespace My
+
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.My.MySettings
+            Get
+                Return Global.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
