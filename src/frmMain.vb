@@ -24,11 +24,7 @@ Namespace LJ_ArtNet_Node
                 Dim n = i
                 chkPort(n) = New CheckBox With {.Text = "Universe " & (n + 1), .Left = 8, .Top = 40 + 28 * n, .Checked = My.Settings.ChFlags(n) <> 0}
                 numUniverse(n) = New NumericUpDown With {.Maximum = 32767, .Left = 120, .Top = 40 + 28 * n, .Value = My.Settings("Universe" & (n + 1))}
-                AddHandler chkPort(n).CheckedChanged, Sub()
-                                                          Dim f As Byte() = My.Settings.ChFlags.Clone()
-                                                          f(n) = If(chkPort(n).Checked, 1, 0)
-                                                          My.Settings.ChFlags = f
-                                                      End Sub
+                AddHandler chkPort(n).CheckedChanged, Sub() My.Settings.ChFlags(n) = If(chkPort(n).Checked, 1, 0)
                 AddHandler numUniverse(n).ValueChanged, Sub() My.Settings("Universe" & (n + 1)) = CInt(numUniverse(n).Value)
                 Controls.AddRange({chkPort(n), numUniverse(n)})
             Next
@@ -98,9 +94,10 @@ Namespace LJ_ArtNet_Node
             udp.Send(r, r.Length, New IPEndPoint(New IPAddress(ip), 6454))
         End Sub
 
-        Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            tmrCycle.Dispose()
             udp.Close()
-            MyBase.OnFormClosed(e)
+            MyBase.Dispose(disposing)
         End Sub
     End Class
 End Namespace
