@@ -59,11 +59,12 @@ Namespace LJ_ArtNet_Node
             While udp.Available > 0
                 Dim b = udp.Receive(Nothing)
                 If b.Length < 10 OrElse Encoding.ASCII.GetString(b, 0, 8) <> "Art-Net" & vbNullChar Then Continue While
-                If b(8) = 0 AndAlso b(9) = &H50 AndAlso b.Length >= 18 Then
+                Dim op = b(8) + 256 * b(9)
+                If op = &H5000 AndAlso b.Length >= 18 Then
                     For i = 0 To 3
                         If chkPort(i).Checked AndAlso numUniverse(i).Value = b(14) + 256 * b(15) Then levels(i) = b.Skip(18).Take(b(16) * 256 + b(17)).ToArray()
                     Next
-                ElseIf b(8) = 0 AndAlso b(9) = &H20 Then
+                ElseIf op = &H2000 Then
                     SendPollReply()
                 End If
             End While
